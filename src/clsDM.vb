@@ -67,8 +67,11 @@ Public Class clsDM
             If pbUp = True Then
                 If iSrcRow > 0 Then
                     With dt
-                        .Item(iSrcRow).Item(psTableAbbr & "_order") = .Item(iSrcRow).Item(psTableAbbr & "_order") - 1
-                        .Item(iSrcRow - 1).Item(psTableAbbr & "_order") = .Item(iSrcRow - 1).Item(psTableAbbr & "_order") + 1
+                        ' Both rows are taken before either order changes, since a view sorted
+                        ' by order moves the first row as soon as its order is written.
+                        Dim drSrc As Object = .Item(iSrcRow), drDest As Object = .Item(iSrcRow - 1)
+                        drSrc.Item(psTableAbbr & "_order") = drSrc.Item(psTableAbbr & "_order") - 1
+                        drDest.Item(psTableAbbr & "_order") = drDest.Item(psTableAbbr & "_order") + 1
                     End With
                     pgrd.Refresh()
                     pgrd.Focus()
@@ -83,8 +86,11 @@ Public Class clsDM
             Else
                 If iSrcRow < dt.Count - 1 Then
                     With dt
-                        .Item(iSrcRow).Item(psTableAbbr & "_order") = .Item(iSrcRow).Item(psTableAbbr & "_order") + 1
-                        .Item(iSrcRow + 1).Item(psTableAbbr & "_order") = .Item(iSrcRow + 1).Item(psTableAbbr & "_order") - 1
+                        ' Both rows are taken before either order changes, since a view sorted
+                        ' by order moves the first row as soon as its order is written.
+                        Dim drSrc As Object = .Item(iSrcRow), drDest As Object = .Item(iSrcRow + 1)
+                        drSrc.Item(psTableAbbr & "_order") = drSrc.Item(psTableAbbr & "_order") + 1
+                        drDest.Item(psTableAbbr & "_order") = drDest.Item(psTableAbbr & "_order") - 1
                     End With
                     pgrd.Refresh()
                     pgrd.Focus()
@@ -143,8 +149,8 @@ Public Class clsDM
 
     Public Function iMaxItemOrder(ByVal pdt As DataTable, _
                                   ByVal psOrderColName As String, _
-                                  ByVal psIDColName As String, _
-                                  ByVal psID As String) As Integer
+                                  Optional ByVal psIDColName As String = "", _
+                                  Optional ByVal psID As String = "") As Integer
         Const iStartPos As Integer = 0
 
         Try

@@ -1838,7 +1838,7 @@ Public Class clsDMDictionary
                 ' and 119, offset 1. First 119 becomes 120, then 118 can take 119.
                 .Sort = "dictSet_id DESC"
                 For iLoop As Integer = 0 To .Count - 1
-                    drD1 = dbDict2.DataTable.Select("dictSet_id = " & .Item(iLoop)("dictSet_id").ToString)
+                    drD1 = dbDictTab.DataTable.Select("dictSet_id = " & .Item(iLoop)("dictSet_id").ToString)
                     For iLoop2 As Integer = 0 To drD1.Length - 1
                         drD1(iLoop2)("dictSet_id") = CInt(.Item(iLoop)("dictSet_id")) + (CInt(sFetchData_MaxID) - CInt(sFetchData_FirstRowsID)) + 1
                     Next
@@ -1886,7 +1886,7 @@ Public Class clsDMDictionary
                 .RowStateFilter = DataViewRowState.Added
                 .Sort = "dictTab_id DESC"
                 For iLoop As Integer = 0 To .Count - 1
-                    drD1 = dbDict2.DataTable.Select("dictTab_id = " & .Item(iLoop)("dictTab_id").ToString)
+                    drD1 = dbDict1.DataTable.Select("dictTab_id = " & .Item(iLoop)("dictTab_id").ToString)
                     For iLoop2 As Integer = 0 To drD1.Length - 1
                         drD1(iLoop2)("dictTab_id") = CInt(.Item(iLoop)("dictTab_id")) + (CInt(sFetchData_MaxID) - CInt(sFetchData_FirstRowsID)) + 1
                     Next

@@ -350,6 +350,7 @@ outHere:
             Next
 
             dr = Nothing
+            Return True
 
         Catch ex As Exception
             EL.errLog(ex, "")
