@@ -173,7 +173,7 @@ Public Class clsDMVoucher
             If Not sID = "" Then
                 drAdd = pdt.NewRow()
                 drAdd.Item("voucherItem_id") = sID
-                drAdd.Item("voucherItem_order") = Me.clsDM.iMaxItemOrder(dbVoucher.DataTable, "voucherItem_order", "voucherItem_id", sID)
+                drAdd.Item("voucherItem_order") = Me.clsDM.iMaxItemOrder(dbVoucher.DataTable, "voucherItem_order")
                 drAdd.Item("voucherItem_name_tc") = psItem_tc.Trim
                 drAdd.Item("voucherItem_name_sc") = psItem_sc.Trim
                 drAdd.Item("voucherItem_name_en") = psItem_en.Trim
