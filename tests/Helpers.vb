@@ -49,10 +49,11 @@ Public Module Helpers
     End Sub
 
     ''' <summary>
-    ''' A grid with a binding context, so that it gets rows as in a shown form.
+    ''' A grid with a binding context, so that it gets rows as in a shown form; rows are added
+    ''' through the modify calls, as on the screens, not in the grid.
     ''' </summary>
     Public Function NewGrid() As DataGridView
-        Return New DataGridView With {.BindingContext = New BindingContext}
+        Return New DataGridView With {.BindingContext = New BindingContext, .AllowUserToAddRows = False}
     End Function
 
     ''' <summary>
