@@ -252,8 +252,9 @@ Public Class clsDMPayment
         ' Pending patient moves are dropped on reload.
         refreshTransferPat()
 
-        For i As Integer = 0 To dbPayDisct.DataView.Count - 1
-            With dbPayDisct.DataView(i)
+        ' Every row is filled, not only those of the group the grid is filtered to.
+        For i As Integer = 0 To dbPayDisct.DataTable.Rows.Count - 1
+            With dbPayDisct.DataTable.Rows(i)
                 .Item("payDisct_forVal") = sConvertFormula(.Item("payDisct_formula").ToString, .Item("payDisct_val").ToString, True)
             End With
         Next

@@ -18,18 +18,16 @@ Namespace DLL_DataManagement
         End Function
 
         ''' <summary>
-        ''' A character keeps itself when it is one of its own variants (后 in traditional script),
-        ''' else takes its first listed variant (药 gives 藥); one without a variant stays.
+        ''' A character takes its first listed variant other than itself (药 and 标 give 藥 and 標);
+        ''' one without such a variant stays as it is.
         ''' </summary>
         Private Function sMap(ByVal psText As String, ByVal pVariants As Dictionary(Of Integer, String)) As String
             Dim sb As New StringBuilder
             For Each ch As Char In psText
                 Dim sVariants As String = Nothing
-                If pVariants.TryGetValue(AscW(ch), sVariants) AndAlso Not sVariants.Contains("U+" & Hex(AscW(ch))) Then
-                    sb.Append(Char.ConvertFromUtf32(Stubs.Unihan.CodePoint(sVariants.Split(" "c)(0))))
-                Else
-                    sb.Append(ch)
-                End If
+                Dim sOther As String = Nothing
+                If pVariants.TryGetValue(AscW(ch), sVariants) Then sOther = sVariants.Split(" "c).FirstOrDefault(Function(v) Stubs.Unihan.CodePoint(v) <> AscW(ch))
+                sb.Append(If(sOther Is Nothing, ch.ToString, Char.ConvertFromUtf32(Stubs.Unihan.CodePoint(sOther))))
             Next
             Return sb.ToString()
         End Function
