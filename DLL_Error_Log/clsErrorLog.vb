@@ -6,7 +6,7 @@ Imports System.IO
 ''' </summary>
 Public Class clsErrorLog
 
-    Public Shared LogFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ErrorLog.txt")
+    Private Shared ReadOnly LogFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ErrorLog.txt")
 
     Public Sub errLog(ByVal ex As Exception, Optional ByVal psMessage As String = "")
         Try
