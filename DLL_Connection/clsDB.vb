@@ -23,7 +23,7 @@ Public Class clsDB
         mCommand = toCommand(pQuery)
         mDataSet = New System.Data.DataSet
         mDataSet.Tables.Add(New System.Data.DataTable)
-        fill(DataTable)
+        fill()
         ' The grids are bound to this view, apart from DefaultView, which the callers filter and
         ' sort for their ID lookups.
         mDataView = New System.Data.DataView(DataTable)
@@ -54,7 +54,7 @@ Public Class clsDB
     Public Sub updateDataSet()
         If mCommand Is Nothing Then Exit Sub
         DataTable.Clear()
-        fill(DataTable)
+        fill()
     End Sub
 
     ''' <summary>
@@ -127,11 +127,11 @@ Public Class clsDB
         mConnection = Nothing
     End Sub
 
-    Private Sub fill(ByVal pdt As System.Data.DataTable)
+    Private Sub fill()
         Using conn As New MySqlConnection(sConnectionString())
             mCommand.Connection = conn
             Using adapter As New MySqlDataAdapter(mCommand)
-                adapter.Fill(pdt)
+                adapter.Fill(DataTable)
             End Using
         End Using
     End Sub

@@ -36,13 +36,6 @@ Public Class PaymentTests
         Return grd.DataSource
     End Function
 
-    Private Function SaveWithDialogs(ByVal psType As Boolean, ByRef pbResult As Boolean) As List(Of String)
-        Dim bResult As Boolean
-        Dim texts = Dialogs(Sub() bResult = payment.savePayment("staff1", Nothing, Nothing, dtTax, psType))
-        pbResult = bResult
-        Return texts
-    End Function
-
     <Fact>
     Public Sub FetchFilterAndReloadShowWhatTheDatabaseHolds()
         Assert.Equal("標準|長者", Values(dv(grdGrp), "payGrp_item_name_tc"))
@@ -201,7 +194,7 @@ Public Class PaymentTests
         payment.modifyPayItem(-1, dv(grdItem), "1", "ADD", New String("x"c, 101), "", False, True, "診金", "", "", "20", False, 0, "Long")
 
         Dim bResult As Boolean = True
-        Assert.Contains("儲存失敗", Assert.Single(SaveWithDialogs(True, bResult)))
+        Assert.Contains("儲存失敗", Assert.Single(Dialogs(Sub() bResult = payment.savePayment("staff1", Nothing, Nothing, dtTax, True))))
         Assert.False(bResult)
         Assert.Equal("1|2", Column("SELECT payGrp_id FROM payment_group ORDER BY payGrp_id"))
     End Sub

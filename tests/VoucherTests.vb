@@ -4,18 +4,24 @@ Imports DLL_DataManagement
 ''' The voucher-item screen: load, add, edit, delete, save and the script conversion.
 ''' </summary>
 Public Class VoucherTests
+    Private ReadOnly voucher As New clsDMVoucher("tc", 0)
+    Private ReadOnly grd As DataGridView = NewGrid()
 
     Public Sub New()
         Clear("voucher_item")
         Exec("INSERT INTO voucher_item (voucherItem_id, voucherItem_order, voucherItem_name_tc, voucherItem_name_sc, voucherItem_name_en, voucherItem_val) VALUES " &
              "(1, 1, '乙', '乙', 'B', '20.00'), (2, 0, '甲', '甲', 'A', '10.00')")
+        voucher.RefreshVoucher(grd)
     End Sub
+
+    Private ReadOnly Property dv As DataView
+        Get
+            Return grd.DataSource
+        End Get
+    End Property
 
     <Fact>
     Public Sub RefreshVoucherShowsTheStoredVouchersInOrder()
-        Dim voucher As New clsDMVoucher("tc", 0)
-        Dim grd As DataGridView = NewGrid()
-        voucher.RefreshVoucher(grd)
         voucher.RefreshVoucher(grd)
 
         Assert.Equal("甲|乙", Values(grd.DataSource, "voucherItem_name_tc"))
@@ -27,35 +33,31 @@ Public Class VoucherTests
 
     <Fact>
     Public Sub ModifyVoucherAddsEditsAndDeletesInMemory()
-        Dim voucher As New clsDMVoucher("en", 0)
-        Dim grd As DataGridView = NewGrid()
-        voucher.RefreshVoucher(grd)
-        Dim dv As DataView = grd.DataSource
+        Dim english As New clsDMVoucher("en", 0)
+        Dim grdEnglish As DataGridView = NewGrid()
+        english.RefreshVoucher(grdEnglish)
+        Dim dvEnglish As DataView = grdEnglish.DataSource
 
-        Assert.Equal("Name(Eng)", grd.Columns("voucherItem_name_en").HeaderText)
-        Assert.True(voucher.modifyVoucher(-1, dv, "ADD", "丙", "丙", "12.5", "C"))
-        Dim drNew As DataRow = dv.Table.Select("voucherItem_name_en = 'C'")(0)
+        Assert.Equal("Name(Eng)", grdEnglish.Columns("voucherItem_name_en").HeaderText)
+        Assert.True(english.modifyVoucher(-1, dvEnglish, "ADD", "丙", "丙", "12.5", "C"))
+        Dim drNew As DataRow = dvEnglish.Table.Select("voucherItem_name_en = 'C'")(0)
         Assert.Equal("3", drNew("voucherItem_id").ToString)
         Assert.Equal("2", drNew("voucherItem_order").ToString)
         Assert.Equal("12.50", drNew("voucherItem_val").ToString)
 
-        voucher.EditMode = True
-        Assert.True(voucher.modifyVoucher(0, dv, "EDIT", "甲甲", "甲甲", "7", "AA"))
-        Assert.Equal("AA", dv(0)("voucherItem_name_en"))
-        Assert.Equal("7.00", dv(0)("voucherItem_val"))
+        english.EditMode = True
+        Assert.True(english.modifyVoucher(0, dvEnglish, "EDIT", "甲甲", "甲甲", "7", "AA"))
+        Assert.Equal("AA", dvEnglish(0)("voucherItem_name_en"))
+        Assert.Equal("7.00", dvEnglish(0)("voucherItem_val"))
 
-        Assert.True(voucher.modifyVoucher(0, dv, "DEL", "", "", ""))
-        Assert.DoesNotContain("AA", Values(dv, "voucherItem_name_en"))
-        Assert.Equal("0|1", Values(dv, "voucherItem_order"))
-        Assert.True(voucher.bHasChange())
+        Assert.True(english.modifyVoucher(0, dvEnglish, "DEL", "", "", ""))
+        Assert.DoesNotContain("AA", Values(dvEnglish, "voucherItem_name_en"))
+        Assert.Equal("0|1", Values(dvEnglish, "voucherItem_order"))
+        Assert.True(english.bHasChange())
     End Sub
 
     <Fact>
     Public Sub ModifyVoucherRefusesBadInputWithItsMessage()
-        Dim voucher As New clsDMVoucher("tc", 0)
-        Dim grd As DataGridView = NewGrid()
-        voucher.RefreshVoucher(grd)
-        Dim dv As DataView = grd.DataSource
 
         Dim cases = {({"", "", "5", "請輸入名稱"}), ({"甲", "C", "5", "名稱重複"}), ({"丙", "C", "0", "算式數值不是數字"}),
                      ({"丙", "C", "-1", "算式數值不是數字"}), ({"丙", "C", "abc", "算式數值不是數字"})}
@@ -71,11 +73,7 @@ Public Class VoucherTests
 
     <Fact>
     Public Sub SaveVoucherItemWritesEveryChange()
-        Dim voucher As New clsDMVoucher("tc", 0)
-        Assert.False(voucher.bHasChange())
-        Dim grd As DataGridView = NewGrid()
-        voucher.RefreshVoucher(grd)
-        Dim dv As DataView = grd.DataSource
+        Assert.False(New clsDMVoucher("tc", 0).bHasChange())
         voucher.modifyVoucher(-1, dv, "ADD", "丙", "丙", "3", "C")
         voucher.EditMode = True
         voucher.modifyVoucher(1, dv, "EDIT", "乙乙", "乙乙", "21", "BB")
@@ -87,10 +85,6 @@ Public Class VoucherTests
 
     <Fact>
     Public Sub SaveVoucherItemLeavesNothingWhenAStatementFails()
-        Dim voucher As New clsDMVoucher("tc", 0)
-        Dim grd As DataGridView = NewGrid()
-        voucher.RefreshVoucher(grd)
-        Dim dv As DataView = grd.DataSource
         voucher.EditMode = True
         voucher.modifyVoucher(1, dv, "EDIT", "乙乙", "乙乙", "21", "BB")
         voucher.modifyVoucher(-1, dv, "ADD", "丙", "丙", "3", "C")
@@ -106,7 +100,6 @@ Public Class VoucherTests
 
     <Fact>
     Public Sub TSTransConvertsBetweenScripts()
-        Dim voucher As New clsDMVoucher("tc", 0)
         Assert.Equal("中藥費", voucher.TSTrans("中药费", "tc"))
         Assert.Equal("中药费", voucher.TSTrans("中藥費", "sc"))
         Assert.Equal("中药费", voucher.TSTrans("中药费", "en"))
