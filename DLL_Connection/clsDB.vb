@@ -9,8 +9,10 @@ Public Class clsDB
     Private mCommand As MySqlCommand
     Private mDataSet As System.Data.DataSet
     Private mDataView As System.Data.DataView
-    Private mConnection As MySqlConnection
-    Private mTransaction As MySqlTransaction
+    ' The open save transaction belongs to the connection, not to one object: a statement run with
+    ' True joins it whichever clsDB runs it.
+    Private Shared mConnection As MySqlConnection
+    Private Shared mTransaction As MySqlTransaction
 
     Public Sub New()
     End Sub
@@ -80,7 +82,7 @@ Public Class clsDB
     End Sub
 
     ''' <summary>
-    ''' Runs the command in this object's open transaction, or on its own when none is open. A
+    ''' Runs the command in the open transaction, or on its own when none is open. A
     ''' failing statement is logged, rolls the transaction back and returns False.
     ''' </summary>
     Public Function bExNonQuery(ByVal pCommand As Object, ByVal pbTrans As Boolean, Optional ByVal psMessage As String = "", Optional ByVal psDatabase As String = "") As Boolean

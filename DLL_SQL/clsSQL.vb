@@ -360,7 +360,7 @@ Public Class clsSQL
     ''' point at it.
     ''' </summary>
     Public Function fetchPaymentGroup(Optional ByVal pbType As Boolean = False) As MySqlCommand
-        Return cmd("SELECT * FROM payment_group WHERE payGrp_status = 1")
+        Return cmd("SELECT * FROM payment_group WHERE payGrp_status = 1 ORDER BY payGrp_order")
     End Function
 
     Public Function fetchPayMethod() As MySqlCommand
@@ -368,7 +368,7 @@ Public Class clsSQL
     End Function
 
     Public Function fetchPaymentItem(Optional ByVal pbType As Boolean = False) As MySqlCommand
-        Return cmd("SELECT * FROM payment_item")
+        Return cmd("SELECT * FROM payment_item ORDER BY payItem_order")
     End Function
 
     ''' <summary>

@@ -859,7 +859,8 @@ Public Class clsDMAcupoint
                     .RowFilter = "acupGrp_id = '" & dtAcupGrp.Rows(i)("acupGrp_id").ToString & "'"
                     .Sort = "acupMain_id"
                     If .Count = 0 Then Exit Sub
-                    sNewFirst = .Item(0)("acupMain_id").ToString
+                    ' The lowest new suffix by number: "ZZ009-10" sorts before "ZZ009-9" as text.
+                    sNewFirst = .Cast(Of DataRowView).Min(Function(drv) iCalculateAcupMainID(drv("acupMain_id").ToString)).ToString
                 End With
 
                 Dim iInt As Integer = 0
@@ -869,11 +870,13 @@ Public Class clsDMAcupoint
                             .RowStateFilter = DataViewRowState.Added
                             .RowFilter = "acupGrp_id = '" & dtAcupGrp.Rows(i)("acupGrp_id").ToString & "'"
 
-                            For j As Integer = 0 To .Count - 1
-                                sNewAddLast = .Item(j)("acupMain_id").ToString
+                            ' The rows are listed before any rename, since a renamed row moves
+                            ' within the view sorted by acupMain_id.
+                            For Each drMain As DataRow In .Cast(Of DataRowView).Select(Function(drv) drv.Row).ToList()
+                                sNewAddLast = drMain("acupMain_id").ToString
                                 sNewAddLast = sNewAddLast.Substring(0, sNewAddLast.LastIndexOf("-")) & "-" & _
                                     iCalculateAcupMainID(sNewAddLast) + (iCalculateAcupMainID(sMainLastID) - iCalculateAcupMainID(sNewFirst)) + 1
-                                .Item(j)("acupMain_id") = sNewAddLast
+                                drMain("acupMain_id") = sNewAddLast
                             Next
                         End With
                     End If

@@ -912,9 +912,9 @@ Public Class clsDMDictionary
                                 .Rows(iLoop).RejectChanges()
                                 ' Tab changes are written before this set's own delete, so the
                                 ' tabs marked deleted with the set are removed first in the same
-                                ' transaction. This call covers every pending tab change, not only
-                                ' this set's.
-                                If SaveDictTab(psStaff, alDictTabID) = False Then Return False   ' cascade delete level 1 chanined table
+                                ' transaction. This call issues every pending tab delete, not only
+                                ' this set's; the other tab changes are written afterwards.
+                                If SaveDictTab(psStaff, alDictTabID, True) = False Then Return False   ' cascade delete level 1 chanined table
                                 If dbDict1.bExNonQuery(clsSQL.deleteDictSet(.Rows(iLoop).Item("dictSet_id").ToString), True, "", "tcma") = False Then
                                     MsgBox("儲存失敗", MsgBoxStyle.Critical, "錯誤")
                                     Return False
@@ -953,17 +953,18 @@ Public Class clsDMDictionary
     End Function
 
     ''' <summary>
-    ''' Writes all pending tab rows. It runs once from saveDict and again for each deleted set, and
-    ''' each run covers every pending tab change. arrDictTabID holds the tab ids whose rel text
+    ''' Writes all pending tab rows. It runs once from saveDict, and for each deleted set with
+    ''' pbDeletesOnly, which writes only the pending tab deletes. arrDictTabID holds the tab ids whose rel text
     ''' differs from the database. The first failing statement shows a message and returns False.
     ''' </summary>
-    Private Function SaveDictTab(ByVal psStaff As String, ByVal arrDictTabID As ArrayList)
+    Private Function SaveDictTab(ByVal psStaff As String, ByVal arrDictTabID As ArrayList, Optional ByVal pbDeletesOnly As Boolean = False)
         Try
             validateDictTabID()
 
             ' save DictionaryTab table
             With IIf(dbDictTab.DataTable.GetChanges Is Nothing, New DataTable, dbDictTab.DataTable.GetChanges)
                 For iLoop As Integer = 0 To .Rows.Count - 1
+                    If pbDeletesOnly AndAlso .Rows(iLoop).RowState <> DataRowState.Deleted Then Continue For
                     Select Case .Rows(iLoop).RowState
                         Case DataRowState.Added
                             If dbDict1.bExNonQuery(clsSQL.insertDictTab(.Rows(iLoop), psStaff, "", ""), True, "", "tcma") = False Then
@@ -1007,7 +1008,7 @@ Public Class clsDMDictionary
                             ' Category 1 rows removed with this tab are marked deleted in memory.
                             ' SaveDict1 issues their deletes and those of their descendants before
                             ' the tab row goes.
-                            If SaveDict1(psStaff) = False Then Return False   ' cascade delete level 1 chanined table
+                            If SaveDict1(psStaff, True) = False Then Return False   ' cascade delete level 1 chanined table
                             If dbDict1.bExNonQuery(clsSQL.deleteDictTab(.Rows(iLoop).Item("dictTab_id").ToString), True, "", "tcma") = False Then
                                 MsgBox("儲存失敗", MsgBoxStyle.Critical, "錯誤")
                                 Return False
@@ -1029,11 +1030,12 @@ Public Class clsDMDictionary
     ''' It calls it again after all Category 1 inserts, so new links are inserted after the items
     ''' they name.
     ''' </summary>
-    Private Function SaveDictIllGrp(ByVal psStaff As String)
+    Private Function SaveDictIllGrp(ByVal psStaff As String, Optional ByVal pbDeletesOnly As Boolean = False)
         Try
             ' save DictionaryIllGrp table
             With IIf(dbDictIllGrp.DataTable.GetChanges Is Nothing, New DataTable, dbDictIllGrp.DataTable.GetChanges)
                 For Each drItem As DataRow In .Rows
+                    If pbDeletesOnly AndAlso drItem.RowState <> DataRowState.Deleted Then Continue For
                     Select Case drItem.RowState
                         Case DataRowState.Added
                             If dbDict1.bExNonQuery(clsSQL.insertDictIllGrp(drItem, psStaff, "", ""), True, "", "tcma") = False Then
@@ -1094,12 +1096,13 @@ Public Class clsDMDictionary
     ''' Category 1 rows get their rel text from the owning tab through sRelTxt at write time, not
     ''' from the row itself.
     ''' </summary>
-    Private Function SaveDict1(ByVal psStaff As String)
+    Private Function SaveDict1(ByVal psStaff As String, Optional ByVal pbDeletesOnly As Boolean = False)
         Try
             validateDict1ID()
 
             With IIf(dbDict1.DataTable.GetChanges Is Nothing, New DataTable, dbDict1.DataTable.GetChanges)
                 For iLoop As Integer = 0 To .Rows.Count - 1
+                    If pbDeletesOnly AndAlso .Rows(iLoop).RowState <> DataRowState.Deleted Then Continue For
                     Select Case .Rows(iLoop).RowState
                         Case DataRowState.Added
                             ' Level 0: sRelTxt looks up the tab by this row's dictTab_id.
@@ -1133,11 +1136,11 @@ Public Class clsDMDictionary
                         Case DataRowState.Deleted
                             ' The copy's row is restored so its id can be read.
                             .Rows(iLoop).RejectChanges()
-                            ' Before a Category 1 row is deleted, its group links are written,
-                            ' then Category 2 and 3. By the time its own delete runs, nothing
+                            ' Before a Category 1 row is deleted, the pending group link deletes are
+                            ' written, then those of Category 2 and 3. By the time its own delete runs, nothing
                             ' written in this transaction still names it.
-                            If SaveDictIllGrp(psStaff) = False Then Return False    ' *** Add on 13 @ Aug @ 2006 ***
-                            If SaveDict2(psStaff) = False Then Return False   ' cascade delete level 1 chanined table
+                            If SaveDictIllGrp(psStaff, True) = False Then Return False    ' *** Add on 13 @ Aug @ 2006 ***
+                            If SaveDict2(psStaff, True) = False Then Return False   ' cascade delete level 1 chanined table
                             If dbDict1.bExNonQuery(clsSQL.deleteDict1(.Rows(iLoop).Item("dictCat1_id").ToString), True, "", "tcma") = False Then
                                 Select Case msLang
                                     Case "tc"
@@ -1156,7 +1159,7 @@ Public Class clsDMDictionary
             End With
 
             ' Links for new Category 1 items are written only after every Category 1 insert above.
-            If SaveDictIllGrp(psStaff) = False Then Return False    ' *** Add on 13 @ Aug @ 2006 ***
+            If SaveDictIllGrp(psStaff, pbDeletesOnly) = False Then Return False    ' *** Add on 13 @ Aug @ 2006 ***
 
             Return True
         Catch ex As Exception
@@ -1165,12 +1168,13 @@ Public Class clsDMDictionary
         End Try
     End Function
 
-    Private Function SaveDict2(ByVal psStaff As String)
+    Private Function SaveDict2(ByVal psStaff As String, Optional ByVal pbDeletesOnly As Boolean = False)
         Try
             validateDict2ID()
 
             With IIf(dbDict2.DataTable.GetChanges Is Nothing, New DataTable, dbDict2.DataTable.GetChanges)
                 For iLoop As Integer = 0 To .Rows.Count - 1
+                    If pbDeletesOnly AndAlso .Rows(iLoop).RowState <> DataRowState.Deleted Then Continue For
                     Select Case .Rows(iLoop).RowState
                         Case DataRowState.Added
                             ' Level 1: rel text comes from the tab of the parent Category 1 row.
@@ -1204,9 +1208,9 @@ Public Class clsDMDictionary
                         Case DataRowState.Deleted
                             ' The copy's row is restored so its id can be read.
                             .Rows(iLoop).RejectChanges()
-                            ' Category 3 changes, including the deletes cascaded from this row,
-                            ' are written before this Category 2 row is deleted.
-                            If SaveDict3(psStaff) = False Then Return False   ' cascade delete level 1 chanined table
+                            ' Category 3 deletes, including those cascaded from this row, are
+                            ' written before this Category 2 row is deleted.
+                            If SaveDict3(psStaff, True) = False Then Return False   ' cascade delete level 1 chanined table
                             If dbDict1.bExNonQuery(clsSQL.deleteDict2(.Rows(iLoop).Item("dictCat2_id").ToString), True, "", "tcma") = False Then
                                 Select Case msLang
                                     Case "tc"
@@ -1231,12 +1235,13 @@ Public Class clsDMDictionary
         End Try
     End Function
 
-    Private Function SaveDict3(ByVal psStaff As String)
+    Private Function SaveDict3(ByVal psStaff As String, Optional ByVal pbDeletesOnly As Boolean = False)
         Try
             validateDict3ID()
 
             With IIf(dbDict3.DataTable.GetChanges Is Nothing, New DataTable, dbDict3.DataTable.GetChanges)
                 For iLoop As Integer = 0 To .Rows.Count - 1
+                    If pbDeletesOnly AndAlso .Rows(iLoop).RowState <> DataRowState.Deleted Then Continue For
                     Select Case .Rows(iLoop).RowState
                         Case DataRowState.Added
                             ' Level 2: rel text comes from the tab reached through Category 2 and
@@ -1886,7 +1891,8 @@ Public Class clsDMDictionary
                 .RowStateFilter = DataViewRowState.Added
                 .Sort = "dictTab_id DESC"
                 For iLoop As Integer = 0 To .Count - 1
-                    drD1 = dbDict1.DataTable.Select("dictTab_id = " & .Item(iLoop)("dictTab_id").ToString)
+                    ' Category 1 rows and the disease-group links move with the tab.
+                    drD1 = dbDict1.DataTable.Select("dictTab_id = " & .Item(iLoop)("dictTab_id").ToString).Concat(dbDictIllGrp.DataTable.Select("dictTab_id = " & .Item(iLoop)("dictTab_id").ToString)).ToArray
                     For iLoop2 As Integer = 0 To drD1.Length - 1
                         drD1(iLoop2)("dictTab_id") = CInt(.Item(iLoop)("dictTab_id")) + (CInt(sFetchData_MaxID) - CInt(sFetchData_FirstRowsID)) + 1
                     Next
@@ -1936,10 +1942,10 @@ Public Class clsDMDictionary
                 .RowStateFilter = DataViewRowState.Added
                 .Sort = "dictCat1_id DESC"
                 For iLoop As Integer = 0 To .Count - 1
-                    ' Category 2 rows still carry the old Category 1 id here. They are matched and
-                    ' moved before the parent id changes; in the other order the Select would no
-                    ' longer find them.
-                    drD1 = dbDict2.DataTable.Select("dictCat1_id = " & .Item(iLoop)("dictCat1_id").ToString)
+                    ' Category 2 rows and disease-group links still carry the old Category 1 id
+                    ' here. They are matched and moved before the parent id changes; in the other
+                    ' order the Select would no longer find them.
+                    drD1 = dbDict2.DataTable.Select("dictCat1_id = " & .Item(iLoop)("dictCat1_id").ToString).Concat(dbDictIllGrp.DataTable.Select("dictCat1_id = " & .Item(iLoop)("dictCat1_id").ToString)).ToArray
                     For iLoop2 As Integer = 0 To drD1.Length - 1
                         drD1(iLoop2)("dictCat1_id") = CInt(.Item(iLoop)("dictCat1_id")) + (CInt(sFetchData_MaxID) - CInt(sFetchData_FirstRowsID)) + 1
                     Next

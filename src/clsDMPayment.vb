@@ -1483,6 +1483,16 @@ Public Class clsDMPayment
                 If .Count = 0 Then Exit Sub
                 sNewID = .Item(0).Item("payMethod_id").ToString
             End With
+
+            If Integer.TryParse(sMaxID, 0) And Integer.TryParse(sNewID, 0) AndAlso CInt(sMaxID) >= CInt(sNewID) Then
+                With dbPayMethod.DataTable.DefaultView
+                    ' Highest ID first, as in validatePayGrpID.
+                    .Sort = "payMethod_id DESC"
+                    For i As Integer = 0 To .Count - 1
+                        .Item(i).Item("payMethod_id") = CInt(.Item(i).Item("payMethod_id")) + (CInt(sMaxID) - CInt(sNewID)) + 1
+                    Next
+                End With
+            End If
         Catch ex As Exception
             EL.errLog(ex)
         Finally

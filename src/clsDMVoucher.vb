@@ -347,6 +347,16 @@ Public Class clsDMVoucher
                 sOldID = .Item(0)("voucherItem_id").ToString
             End With
 
+            ' New IDs move past the stored maximum, highest first, as in validatePayGrpID.
+            If Integer.TryParse(sNewID, 0) And Integer.TryParse(sOldID, 0) AndAlso CInt(sNewID) >= CInt(sOldID) Then
+                With dbVoucher.DataTable.DefaultView
+                    .Sort = "voucherItem_id DESC"
+                    For i As Integer = 0 To .Count - 1
+                        .Item(i)("voucherItem_id") = CInt(.Item(i)("voucherItem_id")) + (CInt(sNewID) - CInt(sOldID)) + 1
+                    Next
+                End With
+            End If
+
 
         Catch ex As Exception
             EL.errLog(ex, "")

@@ -10,6 +10,7 @@ Namespace DLL_DataManagement
     Public Module ChineseStrConv
         Private ReadOnly Traditional As New Lazy(Of Dictionary(Of Integer, String))(Function() Stubs.Unihan.ReadField("Variants", "kTraditionalVariant"))
         Private ReadOnly Simplified As New Lazy(Of Dictionary(Of Integer, String))(Function() Stubs.Unihan.ReadField("Variants", "kSimplifiedVariant"))
+        Private ReadOnly Frequency As New Lazy(Of Dictionary(Of Integer, String))(Function() Stubs.Unihan.ReadField("DictionaryLikeData", "kFrequency"))
 
         Public Function StrConv(ByVal str As String, ByVal Conversion As VB.VbStrConv, Optional ByVal LocaleID As Integer = 0) As String
             If (Conversion And VB.VbStrConv.TraditionalChinese) <> 0 Then Return sMap(str, Traditional.Value)
@@ -18,18 +19,24 @@ Namespace DLL_DataManagement
         End Function
 
         ''' <summary>
-        ''' A character takes its first listed variant other than itself (药 and 标 give 藥 and 標);
-        ''' one without such a variant stays as it is.
+        ''' A character takes its listed variant that kFrequency ranks most frequent (lower is more
+        ''' frequent, none ranks last), itself included: 家 stays, as 傢 is rarer. On a tie the first
+        ''' listed other than itself wins (会 and 药 give 會 and 藥); one without variants stays.
         ''' </summary>
         Private Function sMap(ByVal psText As String, ByVal pVariants As Dictionary(Of Integer, String)) As String
             Dim sb As New StringBuilder
             For Each ch As Char In psText
                 Dim sVariants As String = Nothing
                 Dim sOther As String = Nothing
-                If pVariants.TryGetValue(AscW(ch), sVariants) Then sOther = sVariants.Split(" "c).FirstOrDefault(Function(v) Stubs.Unihan.CodePoint(v) <> AscW(ch))
+                If pVariants.TryGetValue(AscW(ch), sVariants) Then sOther = sVariants.Split(" "c).OrderBy(AddressOf iFrequency).ThenBy(Function(v) Stubs.Unihan.CodePoint(v) = AscW(ch)).First()
                 sb.Append(If(sOther Is Nothing, ch.ToString, Char.ConvertFromUtf32(Stubs.Unihan.CodePoint(sOther))))
             Next
             Return sb.ToString()
+        End Function
+
+        Private Function iFrequency(ByVal psUnicode As String) As Integer
+            Dim sRank As String = Nothing
+            Return If(Frequency.Value.TryGetValue(Stubs.Unihan.CodePoint(psUnicode), sRank), CInt(sRank), Integer.MaxValue)
         End Function
     End Module
 End Namespace

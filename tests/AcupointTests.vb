@@ -99,6 +99,22 @@ Public Class AcupointTests
     End Sub
 
     <Fact>
+    Public Sub SaveMovesEveryNewPointPastTheMeridiansStoredMaximum()
+        Exec("INSERT INTO acupoint_main (acupMain_id, acupGrp_id, acupMain_order) VALUES " & String.Join(", ", Enumerable.Range(2, 7).Select(Function(i) "('ZZ002-" & i & "', 'ZZ002', " & i & ")")))
+        acup.reloadAcupoint()
+        For Each sName As String In {"A", "B"}
+            acup.modifyAcupMain(-1, "ZZ001", "新" & sName, "新" & sName, dvMain, "ADD", "New ZZ001 " & sName)
+            acup.modifyAcupMain(-1, "ZZ002", "新" & sName, "新" & sName, dvMain, "ADD", "New ZZ002 " & sName)
+        Next
+        ' Another workstation saves ZZ001-3, ZZ001-4 and ZZ002-9: two points above the lowest new
+        ' one, and a clash below a new suffix of two digits.
+        Exec("INSERT INTO acupoint_main (acupMain_id, acupGrp_id, acupMain_order) VALUES ('ZZ001-3', 'ZZ001', 5), ('ZZ001-4', 'ZZ001', 6), ('ZZ002-9', 'ZZ002', 9)")
+
+        Assert.Empty(Dialogs(Sub() Assert.True(acup.saveAcup("staff1", True))))
+        Assert.Equal("ZZ001-5:New ZZ001 A|ZZ001-6:New ZZ001 B|ZZ002-10:New ZZ002 A|ZZ002-11:New ZZ002 B", Column("SELECT CONCAT_WS(':', acupMain_id, acupMain_name_en) FROM acupoint_main WHERE acupMain_name_en LIKE 'New%' ORDER BY acupMain_name_en"))
+    End Sub
+
+    <Fact>
     Public Sub SaveLeavesTheDatabaseAsItWasWhenAStatementFails()
         acup.modifyAcupGrp(0, "", "", dvGrp, "DEL")
         acup.modifyAcupMain(-1, "ZZ002", "二間", "二间", dvMain, "ADD", New String("x"c, 101))

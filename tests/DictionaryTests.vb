@@ -197,6 +197,46 @@ Public Class DictionaryTests
     End Sub
 
     <Fact>
+    Public Sub SaveLandsADeleteWithAnAddOneLevelBelow()
+        dict.filterDict("2", dv(grd2), "dictCat1")
+        Assert.True(dict.modifyDict2(1, "2", "風熱", dv(grd2), "DEL"))
+        dict.filterDict("1", dv(grd3), "dictCat2")
+        Assert.True(dict.modifyDict3(-1, "1", "疏風", dv(grd3), "ADD"))
+
+        Assert.Empty(Dialogs(Sub() Assert.True(Save(False))))
+        Assert.Equal("1|3", Column("SELECT dictCat2_id FROM dictionary_catagory_2 ORDER BY dictCat2_id"))
+        Assert.Equal("辛溫解表|疏風", Column("SELECT dictCat3_content FROM dictionary_catagory_3 ORDER BY dictCat3_id"))
+    End Sub
+
+    <Fact>
+    Public Sub SaveWritesTheLinkOfANewItemOnceBesideADelete()
+        dict.filterDict("1", dv(grd1), "dictTab")
+        Assert.True(dict.modifyDict1(0, "1", "浮脈", dv(grd1), "DEL"))
+        dict.filterDict("2", dv(grd1), "dictTab")
+        dict.filterDictIllGrp("2", dv(grdIllGrp))
+        Assert.True(dict.modifyDict1(-1, "2", "頭痛", dv(grd1), "ADD", 0, dv(grdIllGrp), True))
+
+        Assert.Empty(Dialogs(Sub() Assert.True(Save(False))))
+        Assert.Equal("2|3|4", Column("SELECT dictCat1_id FROM dictionary_catagory_1 ORDER BY dictCat1_id"))
+        Assert.Equal("2:外感", Column("SELECT CONCAT(dictTab_id, ':', dictIllGrp_content) FROM dictionary_ill_group WHERE dictCat1_id = 4"))
+    End Sub
+
+    <Fact>
+    Public Sub SaveMovesTheLinksOfNewTabsAndItemsWithTheirIDs()
+        dict.modifyDictTab(-1, "1", "舌診", "舌象", dv(grdTab), "ADD")
+        dict.modifyDictIllGrp(-1, "4", "舌色", dv(grdIllGrp), "ADD")
+        dict.filterDictIllGrp("4", dv(grdIllGrp))
+        Assert.True(dict.modifyDict1(-1, "4", "淡白", dv(grd1), "ADD", 0, dv(grdIllGrp), True))
+        ' Another workstation saves tab 4 and item 4 in the meantime.
+        Exec("INSERT INTO dictionary_tab (dictTab_id, dictSet_id, dictTab_order, dictTab_content) VALUES (4, 2, 5, 'x');" &
+             "INSERT INTO dictionary_catagory_1 (dictCat1_id, dictTab_id, dictCat1_order, dictCat1_content) VALUES (4, 4, 0, 'y')")
+
+        Assert.Empty(Dialogs(Sub() Assert.True(Save(True))))
+        Assert.Equal("5:5", Column("SELECT CONCAT(dictTab_id, ':', dictCat1_id) FROM dictionary_catagory_1 WHERE dictCat1_content = '淡白'"))
+        Assert.Equal("5:舌色:5", Column("SELECT CONCAT_WS(':', dictTab_id, dictIllGrp_content, dictCat1_id) FROM dictionary_ill_group WHERE dictTab_id > 2"))
+    End Sub
+
+    <Fact>
     Public Sub SaveLeavesTheDatabaseAsItWasWhenAStatementFails()
         dict.modifyDict1(-1, "1", "沉脈", dv(grd1), "ADD")
         dict.modifyDict2(-1, "1", New String("x"c, 256), dv(grd2), "ADD")

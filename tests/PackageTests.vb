@@ -58,6 +58,18 @@ Public Class PackageTests
     End Sub
 
     <Fact>
+    Public Sub FetchPayGrpAndPayItemFollowTheStoredOrders()
+        Exec("UPDATE payment_group SET payGrp_order = 1 - payGrp_order; UPDATE payment_item SET payItem_order = 1 - payItem_order WHERE payGrp_id = 1")
+        Dim cmb As New ComboBox With {.BindingContext = New BindingContext}
+        package.fetchPayGrp(cmb)
+        package.fetchPayItem(grdItem)
+        package.filterPayGrp("1")
+
+        Assert.Equal("長者|標準", String.Join("|", cmb.Items.Cast(Of DataRowView).Select(Function(r) r("payGrp_item_name_tc"))))
+        Assert.Equal("藥費|診金", Values(grdItem.DataSource, "payItem_name_tc"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyPackAddsEditsAndRefusesBadInput()
         Assert.True(package.modifyPack(-1, dvPack, "1", "ADD", "五次", "五次", "12.345", "2031/01/31", "Five"))
         Assert.Equal("2:1:12.30:2031-01-31", dvPack(1)("pack_id") & ":" & dvPack(1)("pack_order") & ":" & dvPack(1)("pack_amt") & ":" & CDate(dvPack(1)("pack_expiry_dt")).ToString("yyyy-MM-dd"))

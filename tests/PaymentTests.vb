@@ -159,7 +159,7 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
-    Public Sub SaveWritesEachTableAndMovesNewGroupIDsPastTheDatabase()
+    Public Sub SaveWritesEachTableAndMovesNewGroupAndMethodIDsPastTheDatabase()
         payment.modifyPayGrp(-1, "中藥組", "Herb", dv(grdGrp), "ADD")
         payment.filterPayGrp("3")
         payment.modifyPayItem(-1, dv(grdItem), "3", "ADD", "藥費", "药费", False, True, "診金", "", "", "20", False, 0, "Herbs")
@@ -184,19 +184,24 @@ Public Class PaymentTests
         methods.fetchPayItem(NewGrid())
         methods.fetchPayDisc(NewGrid())
         methods.modifyPayMethod(-1, "信用咭", "Card", dv(grdMethod), "ADD")
-        Assert.True(methods.savePayment("staff1", Nothing, Nothing, New DataTable, True))
-        Assert.Equal("Cash|Card", Column("SELECT payMethod_name_en FROM payment_method ORDER BY payMethod_id"))
+        Exec("INSERT INTO payment_method (payMethod_id, payMethod_order, payMethod_name_en) VALUES (2, 5, 'elsewhere')")
+        Assert.Empty(Dialogs(Sub() Assert.True(methods.savePayment("staff1", Nothing, Nothing, New DataTable, True))))
+        Assert.Equal("1:Cash|2:elsewhere|3:Card", Column("SELECT CONCAT_WS(':', payMethod_id, payMethod_name_en) FROM payment_method ORDER BY payMethod_id"))
     End Sub
 
     <Fact>
     Public Sub SaveLeavesTheDatabaseAsItWasWhenAStatementFails()
         payment.modifyPayGrp(-1, "中藥組", "Herb", dv(grdGrp), "ADD")
+        payment.EditMode = True
+        payment.modifyPayMethod(0, "現金", "Money", dv(grdMethod), "EDIT")
+        ' Items are written after the methods, and this one fails.
         payment.modifyPayItem(-1, dv(grdItem), "1", "ADD", New String("x"c, 101), "", False, True, "診金", "", "", "20", False, 0, "Long")
 
         Dim bResult As Boolean = True
         Assert.Contains("儲存失敗", Assert.Single(Dialogs(Sub() bResult = payment.savePayment("staff1", Nothing, Nothing, dtTax, True))))
         Assert.False(bResult)
         Assert.Equal("1|2", Column("SELECT payGrp_id FROM payment_group ORDER BY payGrp_id"))
+        Assert.Equal("Cash", Column("SELECT payMethod_name_en FROM payment_method"))
     End Sub
 
     <Fact>

@@ -84,18 +84,28 @@ Public Class VoucherTests
     End Sub
 
     <Fact>
+    Public Sub SaveVoucherItemMovesNewIDsPastTheDatabase()
+        voucher.modifyVoucher(-1, dv, "ADD", "丙", "丙", "3", "C")
+        voucher.modifyVoucher(-1, dv, "ADD", "丁", "丁", "4", "D")
+        ' Another workstation saves ID 3 in the meantime.
+        Exec("INSERT INTO voucher_item (voucherItem_id, voucherItem_order, voucherItem_name_en) VALUES (3, 2, 'elsewhere')")
+
+        Assert.Empty(Dialogs(Sub() Assert.True(voucher.saveVoucherItem("staff1"))))
+        Assert.Equal("1:B|2:A|3:elsewhere|4:C|5:D", Column("SELECT CONCAT_WS(':', voucherItem_id, voucherItem_name_en) FROM voucher_item ORDER BY voucherItem_id"))
+    End Sub
+
+    <Fact>
     Public Sub SaveVoucherItemLeavesNothingWhenAStatementFails()
         voucher.EditMode = True
         voucher.modifyVoucher(1, dv, "EDIT", "乙乙", "乙乙", "21", "BB")
-        voucher.modifyVoucher(-1, dv, "ADD", "丙", "丙", "3", "C")
-        ' Another workstation saves ID 3 first, so the insert fails after the update ran.
-        Exec("INSERT INTO voucher_item (voucherItem_id, voucherItem_order, voucherItem_name_en) VALUES (3, 2, 'elsewhere')")
+        ' The insert fails after the update ran: the name is too long for its column.
+        voucher.modifyVoucher(-1, dv, "ADD", "丙", "丙", "3", New String("x"c, 101))
 
         Dim bResult As Boolean = True
         Dim texts = Dialogs(Sub() bResult = voucher.saveVoucherItem("staff1"))
         Assert.False(bResult)
         Assert.Contains("儲存失敗", Assert.Single(texts))
-        Assert.Equal("elsewhere|A|B", Column("SELECT voucherItem_name_en FROM voucher_item ORDER BY voucherItem_id DESC"))
+        Assert.Equal("A|B", Column("SELECT voucherItem_name_en FROM voucher_item ORDER BY voucherItem_id DESC"))
     End Sub
 
     <Fact>
@@ -103,5 +113,6 @@ Public Class VoucherTests
         Assert.Equal("中藥費", voucher.TSTrans("中药费", "tc"))
         Assert.Equal("中药费", voucher.TSTrans("中藥費", "sc"))
         Assert.Equal("中药费", voucher.TSTrans("中药费", "en"))
+        Assert.Equal("家庭會員", voucher.TSTrans("家庭会员", "tc"))
     End Sub
 End Class
