@@ -954,8 +954,8 @@ Public Class clsDMDictionary
 
     ''' <summary>
     ''' Writes all pending tab rows. It runs once from saveDict, and for each deleted set with
-    ''' pbDeletesOnly, which writes only the pending tab deletes. arrDictTabID holds the tab ids whose rel text
-    ''' differs from the database. The first failing statement shows a message and returns False.
+    ''' pbDeletesOnly, which writes only the pending tab deletes. arrDictTabID holds the tab ids
+    ''' whose rel text differs from the database. The first failing statement shows a message and returns False.
     ''' </summary>
     Private Function SaveDictTab(ByVal psStaff As String, ByVal arrDictTabID As ArrayList, Optional ByVal pbDeletesOnly As Boolean = False)
         Try
@@ -1137,8 +1137,8 @@ Public Class clsDMDictionary
                             ' The copy's row is restored so its id can be read.
                             .Rows(iLoop).RejectChanges()
                             ' Before a Category 1 row is deleted, the pending group link deletes are
-                            ' written, then those of Category 2 and 3. By the time its own delete runs, nothing
-                            ' written in this transaction still names it.
+                            ' written, then those of Category 2 and 3. By the time its own delete
+                            ' runs, nothing written in this transaction still names it.
                             If SaveDictIllGrp(psStaff, True) = False Then Return False    ' *** Add on 13 @ Aug @ 2006 ***
                             If SaveDict2(psStaff, True) = False Then Return False   ' cascade delete level 1 chanined table
                             If dbDict1.bExNonQuery(clsSQL.deleteDict1(.Rows(iLoop).Item("dictCat1_id").ToString), True, "", "tcma") = False Then

@@ -27,9 +27,9 @@ Namespace DLL_DataManagement
             Dim sb As New StringBuilder
             For Each ch As Char In psText
                 Dim sVariants As String = Nothing
-                Dim sOther As String = Nothing
-                If pVariants.TryGetValue(AscW(ch), sVariants) Then sOther = sVariants.Split(" "c).OrderBy(AddressOf iFrequency).ThenBy(Function(v) Stubs.Unihan.CodePoint(v) = AscW(ch)).First()
-                sb.Append(If(sOther Is Nothing, ch.ToString, Char.ConvertFromUtf32(Stubs.Unihan.CodePoint(sOther))))
+                Dim sChosen As String = Nothing
+                If pVariants.TryGetValue(AscW(ch), sVariants) Then sChosen = sVariants.Split(" "c).OrderBy(AddressOf iFrequency).ThenBy(Function(v) Stubs.Unihan.CodePoint(v) = AscW(ch)).First()
+                sb.Append(If(sChosen Is Nothing, ch.ToString, Char.ConvertFromUtf32(Stubs.Unihan.CodePoint(sChosen))))
             Next
             Return sb.ToString()
         End Function
