@@ -122,7 +122,7 @@ Public Class clsDB
     ''' <summary>
     ''' Rolls back whatever is still open and releases the connection.
     ''' </summary>
-    Private Sub closeTransaction()
+    Public Sub closeTransaction()
         If mTransaction IsNot Nothing AndAlso mTransaction.Connection IsNot Nothing Then mTransaction.Rollback()
         mTransaction = Nothing
         If mConnection IsNot Nothing Then mConnection.Dispose()

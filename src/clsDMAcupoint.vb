@@ -732,10 +732,11 @@ Public Class clsDMAcupoint
         Try
             With pdt.DefaultView
                 .RowFilter = "acupGrp_id = '" & psAcupGrpID & "'"
-                For intID As Integer = 1 To .Count
+                For intID As Integer = 1 To If(.Count = 0, 0, .Count + 1)
                     ' & binds looser than +, so intID + 1 is worked out first. Candidates start at
-                    ' suffix 2 and the first one not in use is kept. Example: meridian ZZ003
-                    ' holding ZZ003-1 and ZZ003-2 tries ZZ003-2, then takes ZZ003-3.
+                    ' suffix 2 and the first one not in use is kept; one more candidate than there
+                    ' are points means one is always free. Example: meridian ZZ003 holding ZZ003-1
+                    ' and ZZ003-2 tries ZZ003-2, then takes ZZ003-3.
                     sID = psAcupGrpID & "-" & intID + 1
                     If pdt.Select("acupGrp_id = '" & psAcupGrpID & "' AND acupMain_id = '" & sID & "'").Length = 0 Then
                         Exit For

@@ -258,7 +258,7 @@ Public Class clsDMAddress
                     Case "en"
                         MsgBox("Please input building", MsgBoxStyle.Exclamation, "Information")
                     Case Else
-                        MsgBox("樓宇重複", MsgBoxStyle.Exclamation, "提示")
+                        MsgBox("請輸入樓宇", MsgBoxStyle.Exclamation, "提示")
                 End Select
                 Return False
             End If

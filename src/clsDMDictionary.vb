@@ -383,7 +383,7 @@ Public Class clsDMDictionary
         Try
             Dim drDictIllGrp As DataRow()
             ' Collects the Category 1 ids linked to the chosen group name under this tab.
-            drDictIllGrp = dbDictIllGrp.DataTable.Select("dictTab_id = " & psID & " AND dictIllGrp_content = '" & psItem.Trim & "'")
+            drDictIllGrp = dbDictIllGrp.DataTable.Select("dictTab_id = " & psID & " AND dictIllGrp_content = '" & psItem.Trim.Replace("'", "''") & "'")
             For Each drItem As DataRow In drDictIllGrp
                 alDict1ID.Add(drItem("dictCat1_id").ToString.Trim)
             Next
@@ -446,7 +446,7 @@ Public Class clsDMDictionary
         Dim drDictIllGrpOrder As DataRow()
 
         Try
-            drDictIllGrp = dbDictIllGrp.DataTable.Select("dictTab_id = " & pdv(piRowIndex)("dictTab_id").ToString.Trim & " AND dictIllGrp_content = '" & pdv(piRowIndex)("dictIllGrp_content").ToString.Trim & "'")
+            drDictIllGrp = dbDictIllGrp.DataTable.Select("dictTab_id = " & pdv(piRowIndex)("dictTab_id").ToString.Trim & " AND dictIllGrp_content = '" & pdv(piRowIndex)("dictIllGrp_content").ToString.Trim.Replace("'", "''") & "'")
             If drDictIllGrp.Length > 0 Then
                 ' The current order is read from the first link row, since all link rows of a
                 ' group share one order.
@@ -607,9 +607,9 @@ Public Class clsDMDictionary
 
         Try
             If psItem.Trim <> "" Then
-                ' In edit mode, rows under the edited row's tab are left out of the duplicate
+                ' In edit mode, the link rows of the edited group are left out of the duplicate
                 ' check.
-                If bEditMode Then sEditModeFilter = " AND dictTab_id <> " & pdv(piRowIndex)("dictTab_id") & ""
+                If bEditMode Then sEditModeFilter = " AND (dictTab_id <> " & pdv(piRowIndex)("dictTab_id") & " OR dictIllGrp_content <> '" & pdv(piRowIndex)("dictIllGrp_content").ToString.Replace("'", "''") & "')"
                 If psMode = "DEL" Then
                     delDictIllGrp(piRowIndex, pdv)
                     modifyDictIllGrp = True
@@ -983,18 +983,18 @@ Public Class clsDMDictionary
                                 Return False
                             End If
 
-                            ' Category 2 and 3 rows are rewritten only for tabs in arrDictTabID.
-                            ' Their ids are found through the loaded Category 1 and Category 2
-                            ' tables.
+                            ' Category 2 and 3 rows are rewritten only for tabs in arrDictTabID,
+                            ' with the rel text sRelTxt gives their level. Their ids are found
+                            ' through the loaded Category 1 and Category 2 tables.
                             If arrDictTabID.IndexOf(.Rows(iLoop).Item("dictTab_id").ToString.Trim) > -1 Then               ' *** Add on 14 @ Aug @ 2006 ***
                                 For Each drItem As DataRow In dbDict1.DataTable.Select("dictTab_id = " & .Rows(iLoop).Item("dictTab_id").ToString.Trim & "")
                                     For Each drItem2 As DataRow In dbDict2.DataTable.Select("dictCat1_id = " & drItem.Item("dictCat1_id").ToString.Trim & "")
-                                        If dbDict1.bExNonQuery(clsSQL.updateDict3RelTxt(drItem2.Item("dictCat2_id").ToString.Trim, .Rows(iLoop).Item("dictTab_rel_txt").ToString.Trim), True, "", "tcma") = False Then
+                                        If dbDict1.bExNonQuery(clsSQL.updateDict3RelTxt(drItem2.Item("dictCat2_id").ToString.Trim, sRelTxt(drItem2.Item("dictCat2_id").ToString.Trim, 2)), True, "", "tcma") = False Then
                                             MsgBox("儲存失敗", MsgBoxStyle.Critical, "錯誤")
                                             Return False
                                         End If
                                     Next
-                                    If dbDict1.bExNonQuery(clsSQL.updateDict2RelTxt(drItem.Item("dictCat1_id").ToString.Trim, .Rows(iLoop).Item("dictTab_rel_txt").ToString.Trim), True, "", "tcma") = False Then
+                                    If dbDict1.bExNonQuery(clsSQL.updateDict2RelTxt(drItem.Item("dictCat1_id").ToString.Trim, sRelTxt(drItem.Item("dictCat1_id").ToString.Trim, 1)), True, "", "tcma") = False Then
                                         MsgBox("儲存失敗", MsgBoxStyle.Critical, "錯誤")
                                         Return False
                                     End If
@@ -1497,7 +1497,7 @@ Public Class clsDMDictionary
         Try
             ' Link rows are found by the display row's current name, so they are renamed before
             ' the display row changes below. In the other order they would no longer match.
-            drIllGrp = dbDictIllGrp.DataTable.Select("dictTab_id = " & pdv(piRowIndex)("dictTab_id").ToString.Trim & " AND dictIllGrp_content = '" & pdv(piRowIndex)("dictIllGrp_content").ToString.Trim & "'")
+            drIllGrp = dbDictIllGrp.DataTable.Select("dictTab_id = " & pdv(piRowIndex)("dictTab_id").ToString.Trim & " AND dictIllGrp_content = '" & pdv(piRowIndex)("dictIllGrp_content").ToString.Trim.Replace("'", "''") & "'")
             For Each dr In drIllGrp
                 dr("dictIllGrp_content") = psItem.Trim
                 dr.EndEdit()
@@ -1519,7 +1519,7 @@ Public Class clsDMDictionary
 
         Try
             ' Tab and name are read from the display row here, before pdv.Delete removes it below.
-            dbDictIllGrp.DataView.RowFilter = "dictTab_id = " & pdv(piRowIndex)("dictTab_id").ToString.Trim & " AND dictIllGrp_content = '" & pdv(piRowIndex)("dictIllGrp_content").ToString.Trim & "'"
+            dbDictIllGrp.DataView.RowFilter = "dictTab_id = " & pdv(piRowIndex)("dictTab_id").ToString.Trim & " AND dictIllGrp_content = '" & pdv(piRowIndex)("dictIllGrp_content").ToString.Trim.Replace("'", "''") & "'"
 
             For iLoop As Integer = dbDictIllGrp.DataView.Count - 1 To 0 Step -1
                 With dbDict1.DataTable.DefaultView
@@ -1539,7 +1539,7 @@ Public Class clsDMDictionary
                 pdv(iLoop).EndEdit()
                 ' The new order is copied to every link row of the group, so the saved links match
                 ' the grid.
-                drIllGrp = dbDictIllGrp.DataTable.Select("dictTab_id = " & pdv(iLoop)("dictTab_id").ToString.Trim & " AND dictIllGrp_content = '" & pdv(iLoop)("dictIllGrp_content").ToString.Trim & "'")
+                drIllGrp = dbDictIllGrp.DataTable.Select("dictTab_id = " & pdv(iLoop)("dictTab_id").ToString.Trim & " AND dictIllGrp_content = '" & pdv(iLoop)("dictIllGrp_content").ToString.Trim.Replace("'", "''") & "'")
                 For Each dr In drIllGrp
                     dr("dictIllGrp_order") = pdv(iLoop)("dictIllGrp_order").ToString.Trim
                     dr.EndEdit()
@@ -2154,8 +2154,8 @@ Public Class clsDMDictionary
     ''' <summary>
     ''' Renumbers psOrderCol from 0 within each parent value, following the existing order. Rows
     ''' holding -1 keep it and take no number. Example: orders 4, -1, 9 under one parent become 0,
-    ''' -1, 1. Without a parent column every row is numbered in table order, -1 rows included. It
-    ''' works on pdv.Table, so the view's filter is ignored.
+    ''' -1, 1. Without a parent column every row is numbered in table order, -1 rows included and
+    ''' deleted rows passed over. It works on pdv.Table, so the view's filter is ignored.
     ''' </summary>
     Public Sub autoUpdateDictOrder(ByVal pdv As DataView, ByVal psParentCol As String, ByVal psOrderCol As String)
         Dim iOrderStart As Integer = 0
@@ -2177,6 +2177,7 @@ Public Class clsDMDictionary
             Next
         Else
             For Each drRow As DataRow In pdv.Table.Rows
+                If drRow.RowState = DataRowState.Deleted Then Continue For
                 drRow(psOrderCol) = iOrderStart
                 iOrderStart += 1
             Next

@@ -243,8 +243,8 @@ Public Class clsDMPackage
                 Case "ADD"
                     Return addPack(psItem_tc, psItem_sc, psPrice, psEndDate, psPayGrpID, dbPackage.DataTable, psEngItem)
                 Case "EDIT"
-                    ' editPack and delPack log their own errors and return nothing, so EDIT and
-                    ' DEL return True whenever they are reached.
+                    ' editPack passes its errors on to the Catch below. delPack logs its own and
+                    ' returns nothing, so DEL returns True whenever it is reached.
                     editPack(piRowIndex, psItem_tc, psItem_sc, psPrice, psEndDate, pdv, psEngItem)
                 Case "DEL"
                     delPack(piRowIndex, pdv)
@@ -586,9 +586,8 @@ outHere:
 
             ' A match on any one of the three names within the same pay group counts as a
             ' duplicate. Single quotes are doubled so that names containing them stay valid in the
-            ' filter. Empty names are compared as well, so an empty name matches another package's
-            ' empty name in the same column.
-            If (dbPackage.DataTable.Select("pack_name_tc = '" & psItem_tc.Replace("'", "''") & "' AND payGrp_id = " & psPayGrpID & "" & sModeStr).Length > 0 OrElse dbPackage.DataTable.Select("pack_name_sc = '" & psItem_sc.Replace("'", "''") & "' AND payGrp_id = " & psPayGrpID & "" & sModeStr).Length > 0) OrElse dbPackage.DataTable.Select("pack_name_en = '" & psItem_en.Replace("'", "''") & "' AND payGrp_id = " & psPayGrpID & "" & sModeStr).Length > 0 Then
+            ' filter. Empty names are not compared, since all names but one are optional.
+            If (psItem_tc.Trim <> "" AndAlso dbPackage.DataTable.Select("pack_name_tc = '" & psItem_tc.Replace("'", "''") & "' AND payGrp_id = " & psPayGrpID & "" & sModeStr).Length > 0 OrElse psItem_sc.Trim <> "" AndAlso dbPackage.DataTable.Select("pack_name_sc = '" & psItem_sc.Replace("'", "''") & "' AND payGrp_id = " & psPayGrpID & "" & sModeStr).Length > 0) OrElse psItem_en.Trim <> "" AndAlso dbPackage.DataTable.Select("pack_name_en = '" & psItem_en.Replace("'", "''") & "' AND payGrp_id = " & psPayGrpID & "" & sModeStr).Length > 0 Then
                 Select Case msLang
                     Case "sc"
                         MsgBox("名称重复", MsgBoxStyle.Exclamation, "提示")
@@ -712,7 +711,7 @@ outHere:
             ' EndEdit commits the pending edit, so savePackage sees the row as Modified.
             pdv(piRowIndex).EndEdit()
         Catch ex As Exception
-            EL.errLog(ex, "")
+            Throw
         End Try
     End Sub
 

@@ -272,7 +272,7 @@ Public Class clsDMPayment
         Dim sCriteria As String = ""
 
         Try
-            If psItem_tc.Trim <> "" AndAlso psItem_en <> "" Then
+            If psItem_tc.Trim <> "" AndAlso psItem_en.Trim <> "" Then
 
                 If bEditMode Then
                     ' In edit mode the row being edited is left out of the duplicate check, so
@@ -876,6 +876,8 @@ Public Class clsDMPayment
 
         Catch ex As Exception
             EL.errLog(ex)
+            ' A throw leaves the transaction open; it is rolled back and its connection released.
+            dbPayGrp.closeTransaction()
             Return False
         End Try
     End Function

@@ -146,8 +146,8 @@ Public Class clsDMVoucher
             Select Case psMode
                 Case "ADD"
 
-                    ' Only ADD reports its own result. EDIT and DEL return True here because their
-                    ' helpers catch their own errors.
+                    ' Only ADD reports its own result. DEL returns True here because its helper
+                    ' catches its own errors; EDIT's helper passes them on to the Catch below.
                     Return addVoucher(psItem_tc, psItem_sc, dbVoucher.DataTable, psValue, psItem_en)
                 Case "EDIT"
                     editVoucher(piRowIndex, psItem_tc, psItem_sc, pdv, psValue, psItem_en)
@@ -205,7 +205,7 @@ Public Class clsDMVoucher
     End Function
 
     ''' <summary>
-    ''' Errors here are swallowed without logging, so the caller still sees success.
+    ''' Errors here go on to modifyVoucher, which logs them and returns False.
     ''' </summary>
     Private Sub editVoucher(ByVal piRowIndex As Integer, ByVal psItem_tc As String, ByVal psItem_sc As String, ByVal pdv As DataView, ByVal psValue As String, ByVal psItem_en As String)
         Try
@@ -217,6 +217,7 @@ Public Class clsDMVoucher
             ' view.
             pdv(piRowIndex).EndEdit()
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -289,10 +290,10 @@ Public Class clsDMVoucher
 
             ' A name that matches any existing row in any of the three languages blocks the save.
             ' Single quotes are doubled so the name stays a literal inside the DataTable.Select
-            ' expression. A blank name also matches other rows stored with a blank in that column.
-            If dbVoucher.DataTable.Select("voucherItem_name_tc = '" & psItem_tc.Replace("'", "''") & "' " & sCond).Length > 0 OrElse
-               dbVoucher.DataTable.Select("voucherItem_name_sc = '" & psItem_sc.Replace("'", "''") & "' " & sCond).Length > 0 OrElse
-                dbVoucher.DataTable.Select("voucherItem_name_en = '" & psItem_en.Replace("'", "''") & "' " & sCond).Length > 0 Then
+            ' expression. A blank name is not compared, since all names but one may stay blank.
+            If psItem_tc <> "" AndAlso dbVoucher.DataTable.Select("voucherItem_name_tc = '" & psItem_tc.Replace("'", "''") & "' " & sCond).Length > 0 OrElse
+               psItem_sc <> "" AndAlso dbVoucher.DataTable.Select("voucherItem_name_sc = '" & psItem_sc.Replace("'", "''") & "' " & sCond).Length > 0 OrElse
+                psItem_en <> "" AndAlso dbVoucher.DataTable.Select("voucherItem_name_en = '" & psItem_en.Replace("'", "''") & "' " & sCond).Length > 0 Then
                 Select Case msLang
                     Case "sc"
                         MsgBox("名称重复", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示")

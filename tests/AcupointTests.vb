@@ -79,6 +79,13 @@ Public Class AcupointTests
         Assert.True(acup.modifyAcupMain(1, "ZZ001", "雲門", "云门", dvMain, "EDIT", "Yunmen 2"))
         Assert.Contains("穴位重複", Assert.Single(Dialogs(Sub() acup.modifyAcupMain(1, "ZZ001", "天府", "天府", dvMain, "EDIT", "x"))))
         Assert.Equal("Yunmen 2:ym:12", dvMain(1)("acupMain_name_en") & ":" & dvMain(1)("acupMain_pinyin") & ":" & dvMain(1)("acupMain_stk_no"))
+
+        ' With ZZ002-1 deleted, suffix 2 is still taken and 3 is the next free one.
+        acup.EditMode = False
+        acup.filterAcupMain("ZZ002")
+        acup.modifyAcupMain(0, "ZZ002", "", "", dvMain, "DEL")
+        Assert.True(acup.modifyAcupMain(-1, "ZZ002", "商陽", "商阳", dvMain, "ADD", "Shangyang"))
+        Assert.Equal("ZZ002-2|ZZ002-3", Values(dvMain, "acupMain_id"))
     End Sub
 
     <Fact>

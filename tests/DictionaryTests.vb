@@ -103,6 +103,12 @@ Public Class DictionaryTests
         dv(grd1).Table.Rows(2)("dictCat1_order") = -1
         dict.autoUpdateDictOrder(dv(grd1), "dictTab_id", "dictCat1_order")
         Assert.Equal("0|0|-1", String.Join("|", dv(grd1).Table.Rows.Cast(Of DataRow).Select(Function(r) r("dictCat1_order").ToString)))
+
+        ' Without a parent column a deleted row is passed over.
+        dict.modifyDictSet(0, "中醫", dv(grdSet), "DEL")
+        dv(grdSet).Table.Rows(1)("dictSet_order") = 7
+        dict.autoUpdateDictOrder(dv(grdSet), "", "dictSet_order")
+        Assert.Equal("0", Values(dv(grdSet), "dictSet_order"))
     End Sub
 
     <Fact>
@@ -140,6 +146,8 @@ Public Class DictionaryTests
                      texts.Select(Function(t) t.Split(" "c)(1)).ToArray())
 
         dict.EditMode = True
+        Assert.Contains("病名分類重複", Assert.Single(Dialogs(Sub() Assert.False(dict.modifyDictIllGrp(1, "2", "外感", dv(grdIllGrp), "EDIT")))))
+        Assert.True(dict.modifyDictIllGrp(1, "2", "內傷", dv(grdIllGrp), "EDIT"))
         Assert.True(dict.modifyDict1(0, "2", "感冒", dv(grd1), "EDIT"))
         Assert.True(dict.modifyDict1(0, "2", "傷風", dv(grd1), "EDIT"))
         Assert.Equal("sf", dv(grd1)(0)("dictCat1_pinyin"))
@@ -179,6 +187,13 @@ Public Class DictionaryTests
         Assert.True(dict.modifyDictTab(0, "1", "舌診", "脈象", dv(grdTab), "EDIT"))
         Assert.True(Save(True))
         Assert.Equal("舌診|舌診|舌診", Column("SELECT dictCat1_rel_txt FROM dictionary_catagory_1 WHERE dictTab_id = 1 UNION ALL SELECT dictCat2_rel_txt FROM dictionary_catagory_2 WHERE dictCat1_id = 1"))
+
+        ' A tab turned to 病名 gives the Category 2 and 3 rows below it 證型 and 治則治法.
+        Exec("INSERT INTO dictionary_catagory_3 (dictCat3_id, dictCat2_id, dictCat3_order, dictCat3_content) VALUES (2, 3, 0, '強')")
+        dict.reloadDictionary(True)
+        Assert.True(dict.modifyDictTab(0, "1", "病名", "脈象", dv(grdTab), "EDIT"))
+        Assert.True(Save(True))
+        Assert.Equal("病名|病名|證型|治則治法", Column("SELECT dictCat1_rel_txt FROM dictionary_catagory_1 WHERE dictTab_id = 1 UNION ALL SELECT dictCat2_rel_txt FROM dictionary_catagory_2 WHERE dictCat1_id = 1 UNION ALL SELECT dictCat3_rel_txt FROM dictionary_catagory_3 WHERE dictCat2_id = 3"))
     End Sub
 
     <Fact>

@@ -83,6 +83,9 @@ Public Class PackageTests
             Assert.False(bResult)
         Next
         Assert.True(package.modifyPack(-1, dvPack, "1", "ADD", "三次", "三次", "0", Today.ToString("yyyy/MM/dd"), "Three"))
+        ' The optional names may stay empty in more than one package.
+        Assert.Empty(Dialogs(Sub() Assert.True(package.modifyPack(-1, dvPack, "1", "ADD", "七次", "", "5", "2031/01/31", "") And
+                                                package.modifyPack(-1, dvPack, "1", "ADD", "八次", "", "5", "2031/01/31", ""))))
 
         package.EditMode = True
         Assert.True(package.modifyPack(0, dvPack, "1", "EDIT", "十次", "十次", "450", "2032/06/30", "Ten"))

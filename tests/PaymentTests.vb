@@ -205,6 +205,17 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
+    Public Sub SaveThatThrowsMidwayReleasesItsTransaction()
+        payment.EditMode = True
+        payment.modifyPayGrp(0, "標準", "Standard 2", dv(grdGrp), "EDIT")
+
+        ' With no tax table the save throws after the group update ran.
+        Assert.False(payment.savePayment("staff1", Nothing, Nothing, Nothing, False))
+        Exec("SET SESSION innodb_lock_wait_timeout = 1; UPDATE payment_group SET payGrp_order = 9 WHERE payGrp_id = 1")
+        Assert.Equal("Standard:9", Column("SELECT CONCAT(payGrp_item_name_en, ':', payGrp_order) FROM payment_group WHERE payGrp_id = 1"))
+    End Sub
+
+    <Fact>
     Public Sub TSTransConvertsBetweenScripts()
         Assert.Equal("中藥費", payment.TSTrans("中药费", "tc"))
         Assert.Equal("中药费", payment.TSTrans("中藥費", "sc"))

@@ -44,6 +44,9 @@ Public Class VoucherTests
         Assert.Equal("3", drNew("voucherItem_id").ToString)
         Assert.Equal("2", drNew("voucherItem_order").ToString)
         Assert.Equal("12.50", drNew("voucherItem_val").ToString)
+        ' The English name may stay empty on more than one item.
+        Assert.Empty(Dialogs(Sub() Assert.True(english.modifyVoucher(-1, dvEnglish, "ADD", "丁", "丁", "1", "") And
+                                                english.modifyVoucher(-1, dvEnglish, "ADD", "戊", "戊", "1", ""))))
 
         english.EditMode = True
         Assert.True(english.modifyVoucher(0, dvEnglish, "EDIT", "甲甲", "甲甲", "7", "AA"))
@@ -52,7 +55,7 @@ Public Class VoucherTests
 
         Assert.True(english.modifyVoucher(0, dvEnglish, "DEL", "", "", ""))
         Assert.DoesNotContain("AA", Values(dvEnglish, "voucherItem_name_en"))
-        Assert.Equal("0|1", Values(dvEnglish, "voucherItem_order"))
+        Assert.Equal("0|1|2|3", Values(dvEnglish, "voucherItem_order"))
         Assert.True(english.bHasChange())
     End Sub
 
