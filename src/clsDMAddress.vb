@@ -53,14 +53,14 @@ Public Class clsDMAddress
 
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "地區", "addrArea_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "地區", "addrArea_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "地区", "addrArea_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "地区", "addrArea_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Area", "addrArea_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Area", "addrArea_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
 
             dbArea.DataView.Sort = "addrArea_id"
@@ -77,20 +77,20 @@ Public Class clsDMAddress
 
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrEstate_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "屋苑", "addrEstate_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrEstate_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "屋苑", "addrEstate_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrEstate_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "屋苑", "addrEstate_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrEstate_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "屋苑", "addrEstate_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrEstate_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Estate", "addrEstate_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrArea_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrEstate_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Estate", "addrEstate_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
 
             dbEstate.DataView.Sort = "addrEstate_order"
@@ -107,20 +107,20 @@ Public Class clsDMAddress
 
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "", "addrBuilding_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrBuilding_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "樓宇", "addrBuilding_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrBuilding_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrBuilding_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "樓宇", "addrBuilding_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "addrBuilding_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrBuilding_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "楼宇", "addrBuilding_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrBuilding_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrBuilding_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "楼宇", "addrBuilding_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "addrBuilding_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "addrBuilding_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Building", "addrBuilding_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrBuilding_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrEstate_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "addrBuilding_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Building", "addrBuilding_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
 
             dbBuilding.DataView.Sort = "addrBuilding_order"

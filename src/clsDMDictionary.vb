@@ -114,17 +114,17 @@ Public Class clsDMDictionary
             'grdView
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictSet_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "字庫集", "dictSet_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictSet_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "字庫集", "dictSet_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictSet_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "字库集", "dictSet_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictSet_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "字库集", "dictSet_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictSet_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Set", "dictSet_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictSet_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Set", "dictSet_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
             ' Rows are shown in stored order, so row indexes passed back into modify and delete
             ' calls follow this sort.
@@ -144,23 +144,23 @@ Public Class clsDMDictionary
             'grdView
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "主目錄", "dictTab_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "主目錄", "dictTab_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "主目錄", "dictTab_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "主目錄", "dictTab_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Tab", "dictTab_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictSet_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Tab", "dictTab_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
             dbDictTab.DataView.Sort = "dictTab_order"
             pgrd.DataSource = dbDictTab.DataView
@@ -193,23 +193,23 @@ Public Class clsDMDictionary
             'grdView
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "病名分類", "dictIllGrp_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictIllGrp_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictIllGrp_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "病名分類", "dictIllGrp_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictIllGrp_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictIllGrp_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "病名分类", "dictIllGrp_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictIllGrp_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictIllGrp_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "病名分类", "dictIllGrp_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictIllGrp_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictIllGrp_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "Disease Group", "dictIllGrp_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictIllGrp_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictIllGrp_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "Disease Group", "dictIllGrp_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictIllGrp_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictIllGrp_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
             ' The link table holds one row per group and Category 1 item. The grid shows the
             ' distinct tab, name and order combinations, so a group appears once however many
@@ -232,29 +232,29 @@ Public Class clsDMDictionary
             'grdView
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "分類一", "dictCat1_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_pinyin", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_stk_no", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "分類一", "dictCat1_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_pinyin", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_stk_no", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "分类一", "dictCat1_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_pinyin", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_stk_no", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "分类一", "dictCat1_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_pinyin", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_stk_no", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Content", "dictCat1_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_pinyin", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_stk_no", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictTab_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Content", "dictCat1_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_pinyin", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_stk_no", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
             dbDict1.DataView.Sort = "dictCat1_order"
             pgrd.DataSource = dbDict1.DataView
@@ -272,29 +272,29 @@ Public Class clsDMDictionary
             'grdView
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "分類二", "dictCat2_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_pinyin", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_stk_no", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "分類二", "dictCat2_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_pinyin", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_stk_no", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "分类二", "dictCat2_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_pinyin", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_stk_no", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "分类二", "dictCat2_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_pinyin", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_stk_no", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Content", "dictCat2_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_pinyin", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_stk_no", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat1_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Content", "dictCat2_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_pinyin", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_stk_no", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
             dbDict2.DataView.Sort = "dictCat2_order"
             pgrd.DataSource = dbDict2.DataView
@@ -312,29 +312,29 @@ Public Class clsDMDictionary
             'grdView
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "", "dictCat3_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "分類三", "dictCat3_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_pinyin", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_stk_no", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "分類三", "dictCat3_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_pinyin", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_stk_no", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "dictCat3_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "分类三", "dictCat3_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_pinyin", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_stk_no", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "分类三", "dictCat3_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_pinyin", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_stk_no", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "dictCat3_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Content", "dictCat3_content", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_rel_txt", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_pinyin", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "dictCat3_stk_no", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat2_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Content", "dictCat3_content", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_rel_txt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_pinyin", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "dictCat3_stk_no", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
             dbDict3.DataView.Sort = "dictCat3_order"
             pgrd.DataSource = dbDict3.DataView
