@@ -22,7 +22,7 @@ Public Class clsDMAddress
 
     Dim bEditMode As Boolean
     Dim msLang As String = "tc"
-    Dim miGuard As String = CInt(0)
+    Dim miGuard As String = 0
 
     ''' <summary>
     ''' The language and guard values are passed on to clsDM, so both classes use the same language.

@@ -282,25 +282,23 @@ Public Class clsDMPackage
                     ' assignment below therefore goes to index Count - 1.
                     pdv.AddNew.BeginEdit()
 
-                    pdv((pdv.Count - 1))("pack_id") = psPackID
-                    pdv((pdv.Count - 1))("packDtl_id") = sID
-                    pdv((pdv.Count - 1))("payGrp_id") = psPayGrpID
-                    pdv((pdv.Count - 1))("payItem_id") = dvPG("payItem_id").ToString
-                    pdv((pdv.Count - 1))("packDtl_order") = clsDM.iMaxItemOrder(dbPackageItem.DataTable, "packDtl_order", "pack_id", psPackID)
+                    pdv(pdv.Count - 1)("pack_id") = psPackID
+                    pdv(pdv.Count - 1)("packDtl_id") = sID
+                    pdv(pdv.Count - 1)("payGrp_id") = psPayGrpID
+                    pdv(pdv.Count - 1)("payItem_id") = dvPG("payItem_id").ToString
+                    pdv(pdv.Count - 1)("packDtl_order") = clsDM.iMaxItemOrder(dbPackageItem.DataTable, "packDtl_order", "pack_id", psPackID)
 
-                    pdv((pdv.Count - 1))("packDtl_name_tc") = dvPG("payItem_name_tc").ToString
-                    pdv((pdv.Count - 1))("packDtl_name_sc") = dvPG("payItem_name_sc").ToString
-                    pdv((pdv.Count - 1))("packDtl_name_en") = dvPG("payItem_name_en").ToString
+                    pdv(pdv.Count - 1)("packDtl_name_tc") = dvPG("payItem_name_tc").ToString
+                    pdv(pdv.Count - 1)("packDtl_name_sc") = dvPG("payItem_name_sc").ToString
+                    pdv(pdv.Count - 1)("packDtl_name_en") = dvPG("payItem_name_en").ToString
                     ' A new item starts at quantity 1. Adding the same item again increases that
                     ' number.
-                    pdv((pdv.Count - 1))("packDtl_total_amt") = 1
+                    pdv(pdv.Count - 1)("packDtl_total_amt") = 1
 
-                    pdv((pdv.Count - 1)).EndEdit()
+                    pdv(pdv.Count - 1).EndEdit()
 
                     Return True
-                Else : GoTo outHere
                 End If
-outHere:
                 Select Case msLang
                     Case "tc"
                         MsgBox("無法加入", MsgBoxStyle.Critical, "錯誤")
@@ -679,9 +677,7 @@ outHere:
                 pdt.Rows.Add(dr)
 
                 Return True
-            Else : GoTo outHere
             End If
-outHere:
             Select Case msLang
                 Case "tc"
                     MsgBox("無法加入", MsgBoxStyle.Critical, "錯誤")

@@ -16,7 +16,7 @@ Public Class clsDMPayment
     Private bEditMode As Boolean
     Private dtTransferPat As DataTable
     Private msLang As String = "tc"
-    Private miGuard As String = CInt(0)
+    Private miGuard As String = 0
 
 #Region "Constructor"
 
