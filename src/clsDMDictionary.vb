@@ -836,8 +836,7 @@ Public Class clsDMDictionary
     End Function
 
     Public Function saveDict(ByVal psRel1 As String, ByVal psRel2 As String, ByVal psRel3 As String, ByVal psStaff As String, Optional ByVal pbType As Boolean = False) As Boolean
-        Dim drRelTab As DataRow() = Nothing   'dictTab rel_txt 
-        Dim dbRelIllGrp As New DLL_Connection.clsDB
+        Dim dbTabRelTxt As New DLL_Connection.clsDB
         Dim alDictTabID As New ArrayList
 
         Try
@@ -850,7 +849,7 @@ Public Class clsDMDictionary
                     For iLoop As Integer = 0 To .Rows.Count - 1
                         Select Case .Rows(iLoop).RowState
                             Case DataRowState.Modified
-                                If dbRelIllGrp.sExReader(clsSQL.DictTabRelTxt(.Rows(iLoop).Item("dictTab_id").ToString.Trim), "dictTab_rel_txt").ToString.Trim <> .Rows(iLoop).Item("dictTab_rel_txt").ToString.Trim Then
+                                If dbTabRelTxt.sExReader(clsSQL.DictTabRelTxt(.Rows(iLoop).Item("dictTab_id").ToString.Trim), "dictTab_rel_txt").ToString.Trim <> .Rows(iLoop).Item("dictTab_rel_txt").ToString.Trim Then
                                     ' This list tells SaveDictTab which tabs must push their new
                                     ' rel text down to Category 2 and Category 3 rows. Tabs with
                                     ' unchanged rel text skip that walk.
@@ -1305,8 +1304,6 @@ Public Class clsDMDictionary
     ''' use. Any error counts as no change.
     ''' </summary>
     Public Function bHasChange(Optional ByVal pbType As Boolean = False) As Boolean
-
-        Dim bChange As Boolean = False
 
         Try
             If pbType = False Then
@@ -1806,7 +1803,7 @@ Public Class clsDMDictionary
     ''' </summary>
     Private Sub validateDictSetID()
         Dim drD1() As DataRow = Nothing
-        Dim dbDict1IDTemp As New DLL_Connection.clsDB
+        Dim dbMaxID As New DLL_Connection.clsDB
         Dim sFetchData_MaxID As String = ""
         Dim sFetchData_FirstRowsID As String = ""
 
@@ -1818,7 +1815,7 @@ Public Class clsDMDictionary
 
             ' The maximum comes from the database, not from the local table, so it includes rows
             ' saved elsewhere since this table was loaded.
-            sFetchData_MaxID = dbDict1IDTemp.sExReader(clsSQL.fetchMaxID("dictionary_set", "dictSet_id", ""), "ID")
+            sFetchData_MaxID = dbMaxID.sExReader(clsSQL.fetchMaxID("dictionary_set", "dictSet_id", ""), "ID")
 
             With dbDictSet.DataTable.DefaultView
                 .RowStateFilter = DataViewRowState.Added
@@ -1864,7 +1861,7 @@ Public Class clsDMDictionary
 
     Private Sub validateDictTabID()
         Dim drD1() As DataRow = Nothing
-        Dim dbDict1IDTemp As New DLL_Connection.clsDB
+        Dim dbMaxID As New DLL_Connection.clsDB
         Dim sFetchData_MaxID As String = ""
         Dim sFetchData_FirstRowsID As String = ""
 
@@ -1872,7 +1869,7 @@ Public Class clsDMDictionary
             dbDictTab.DataTable.DefaultView.RowStateFilter = DataViewRowState.Added
             If dbDictTab.DataTable.DefaultView.Count = 0 Then Exit Sub
 
-            sFetchData_MaxID = dbDict1IDTemp.sExReader(clsSQL.fetchMaxID("dictionary_tab", "dictTab_id", ""), "ID")
+            sFetchData_MaxID = dbMaxID.sExReader(clsSQL.fetchMaxID("dictionary_tab", "dictTab_id", ""), "ID")
 
             With dbDictTab.DataTable.DefaultView
                 .RowStateFilter = DataViewRowState.Added
@@ -1915,7 +1912,7 @@ Public Class clsDMDictionary
     ''' </summary>
     Private Sub validateDict1ID()
         Dim drD1() As DataRow = Nothing
-        Dim dbDict1IDTemp As New DLL_Connection.clsDB
+        Dim dbMaxID As New DLL_Connection.clsDB
         Dim sFetchData_MaxID As String = ""
         Dim sFetchData_FirstRowsID As String = ""
 
@@ -1923,7 +1920,7 @@ Public Class clsDMDictionary
             dbDict1.DataTable.DefaultView.RowStateFilter = DataViewRowState.Added
             If dbDict1.DataTable.DefaultView.Count = 0 Then Exit Sub
 
-            sFetchData_MaxID = dbDict1IDTemp.sExReader(clsSQL.fetchMaxID("dictionary_catagory_1", "dictCat1_id", ""), "ID")
+            sFetchData_MaxID = dbMaxID.sExReader(clsSQL.fetchMaxID("dictionary_catagory_1", "dictCat1_id", ""), "ID")
 
             With dbDict1.DataTable.DefaultView
                 .RowStateFilter = DataViewRowState.Added
@@ -1964,7 +1961,7 @@ Public Class clsDMDictionary
 
     Private Sub validateDict2ID()
         Dim drD2() As DataRow = Nothing
-        Dim dbDict1IDTemp As New DLL_Connection.clsDB
+        Dim dbMaxID As New DLL_Connection.clsDB
         Dim sFetchData_MaxID As String = ""
         Dim sFetchData_FirstRowsID As String = ""
 
@@ -1972,7 +1969,7 @@ Public Class clsDMDictionary
             dbDict2.DataTable.DefaultView.RowStateFilter = DataViewRowState.Added
             If dbDict2.DataTable.DefaultView.Count = 0 Then Exit Sub
 
-            sFetchData_MaxID = dbDict1IDTemp.sExReader(clsSQL.fetchMaxID("dictionary_catagory_2", "dictCat2_id", ""), "ID")
+            sFetchData_MaxID = dbMaxID.sExReader(clsSQL.fetchMaxID("dictionary_catagory_2", "dictCat2_id", ""), "ID")
 
             With dbDict2.DataTable.DefaultView
                 .RowStateFilter = DataViewRowState.Added
@@ -2010,7 +2007,7 @@ Public Class clsDMDictionary
     End Sub
 
     Private Sub validateDict3ID()
-        Dim dbDict1IDTemp As New DLL_Connection.clsDB
+        Dim dbMaxID As New DLL_Connection.clsDB
         Dim sFetchData_MaxID As String = ""
         Dim sFetchData_FirstRowsID As String = ""
 
@@ -2018,7 +2015,7 @@ Public Class clsDMDictionary
             dbDict3.DataTable.DefaultView.RowStateFilter = DataViewRowState.Added
             If dbDict3.DataTable.DefaultView.Count = 0 Then Exit Sub
 
-            sFetchData_MaxID = dbDict1IDTemp.sExReader(clsSQL.fetchMaxID("dictionary_catagory_3", "dictCat3_id", ""), "ID")
+            sFetchData_MaxID = dbMaxID.sExReader(clsSQL.fetchMaxID("dictionary_catagory_3", "dictCat3_id", ""), "ID")
 
             With dbDict3.DataTable.DefaultView
                 .RowStateFilter = DataViewRowState.Added
@@ -2061,7 +2058,7 @@ Public Class clsDMDictionary
     ''' </summary>
     Private Function sRelTxt(ByVal psID As String, ByVal piDict As Integer) As String
         Dim drD1(), drDT(), drD2() As DataRow
-        Dim sTabID As String = ""
+        Dim sTabRelTxt As String = ""
 
         Try
             Select Case piDict
@@ -2094,13 +2091,13 @@ Public Class clsDMDictionary
             ' If no tab row is found, 備註 is returned whatever the UI language. With a piDict other
             ' than 0 to 2, drDT stays Nothing, the catch runs and the result is the same.
             If drDT.Length > 0 Then
-                sTabID = drDT(0).Item("dictTab_rel_txt").ToString.Trim
+                sTabRelTxt = drDT(0).Item("dictTab_rel_txt").ToString.Trim
                 ' Only these two spellings are matched. 病名 is written the same in traditional and
                 ' simplified text.
-                If sTabID = "病名" Or sTabID = "Diagnosis" Then
+                If sTabRelTxt = "病名" Or sTabRelTxt = "Diagnosis" Then
                     Select Case piDict
                         Case 0
-                            Return sTabID
+                            Return sTabRelTxt
                         Case 1
                             Select Case msLang
                                 Case "tc"
@@ -2124,10 +2121,10 @@ Public Class clsDMDictionary
                                     Return "治則治法"
                             End Select
                         Case Else
-                            Return sTabID
+                            Return sTabRelTxt
                     End Select
                 Else
-                    Return sTabID
+                    Return sTabRelTxt
                 End If
             Else
                 Return "備註"

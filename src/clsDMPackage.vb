@@ -775,7 +775,7 @@ Public Class clsDMPackage
         Dim dr() As DataRow = Nothing
         Dim clsDB As New DLL_Connection.clsDB
         Dim sMaxDB As String = ""
-        Dim sMaxTbl As String = ""
+        Dim sMinTbl As String = ""
         Try
 
             dbPackage.DataTable.DefaultView.RowStateFilter = DataViewRowState.Added
@@ -788,16 +788,16 @@ Public Class clsDMPackage
             dvTbl.Sort = "pack_id"
             If dvTbl.Count = 0 Then Exit Sub
             ' The view is sorted ascending, so this is the lowest added pack_id.
-            sMaxTbl = dvTbl(0)("pack_id").ToString
+            sMinTbl = dvTbl(0)("pack_id").ToString
             dvTbl = Nothing
 
             ' If either value is not a whole number, no id is changed.
-            If Integer.TryParse(sMaxDB, New Integer) And Integer.TryParse(sMaxTbl, New Integer) Then
+            If Integer.TryParse(sMaxDB, New Integer) And Integer.TryParse(sMinTbl, New Integer) Then
                 ' Every added id moves by the same offset, which puts the lowest one just above
                 ' the database maximum. Example: database maximum 12 and added ids 10 and 11 give
                 ' an offset of 12 - 10 + 1 = 3, so the new ids are 13 and 14. If the database
                 ' maximum is already below the lowest added id, nothing changes.
-                If CInt(sMaxDB) >= CInt(sMaxTbl) Then
+                If CInt(sMaxDB) >= CInt(sMinTbl) Then
                     Dim dvNew As DataView = dbPackage.DataTable.DefaultView
                     dvNew.RowStateFilter = DataViewRowState.Added
                     ' The rows are worked from the highest id down. Each row keeps its index while
@@ -809,9 +809,9 @@ Public Class clsDMPackage
                         dr = dbPackageItem.DataTable.Select("pack_id = " & dvNew(i)("pack_id").ToString)
 
                         For j As Integer = 0 To dr.Length - 1
-                            dr(j)("pack_id") = CInt(dvNew(i)("pack_id")) + (CInt(sMaxDB) - CInt(sMaxTbl)) + 1
+                            dr(j)("pack_id") = CInt(dvNew(i)("pack_id")) + (CInt(sMaxDB) - CInt(sMinTbl)) + 1
                         Next
-                        dvNew(i)("pack_id") = CInt(dvNew(i)("pack_id")) + (CInt(sMaxDB) - CInt(sMaxTbl)) + 1
+                        dvNew(i)("pack_id") = CInt(dvNew(i)("pack_id")) + (CInt(sMaxDB) - CInt(sMinTbl)) + 1
                     Next
 
                     dvNew = Nothing
@@ -839,7 +839,7 @@ Public Class clsDMPackage
         Dim dt As DataTable = Nothing
         Dim clsDB As New DLL_Connection.clsDB
         Dim sMaxDB As String = ""
-        Dim sMaxTbl As String = ""
+        Dim sMinTbl As String = ""
         Try
 
             dbPackageItem.DataTable.DefaultView.RowStateFilter = DataViewRowState.Added
@@ -858,18 +858,18 @@ Public Class clsDMPackage
                 dvTbl.RowFilter = "pack_id = " & dt.Rows(i)("pack_id").ToString
                 dvTbl.Sort = "packDtl_id"
                 If dvTbl.Count = 0 Then Exit Sub
-                sMaxTbl = dvTbl(0)("packDtl_id").ToString
+                sMinTbl = dvTbl(0)("packDtl_id").ToString
                 dvTbl = Nothing
 
-                If Integer.TryParse(sMaxDB, New Integer) And Integer.TryParse(sMaxTbl, New Integer) Then
-                    If CInt(sMaxDB) >= CInt(sMaxTbl) Then
+                If Integer.TryParse(sMaxDB, New Integer) And Integer.TryParse(sMinTbl, New Integer) Then
+                    If CInt(sMaxDB) >= CInt(sMinTbl) Then
                         Dim dvNew As DataView = dbPackageItem.DataTable.DefaultView
                         dvNew.RowStateFilter = DataViewRowState.Added
                         dvNew.RowFilter = "pack_id = " & dt.Rows(i)("pack_id").ToString
                         ' Uses descending order for the same reason as in validatePackID.
                         dvNew.Sort = "packDtl_id DESC"
                         For j As Integer = 0 To dvNew.Count - 1
-                            dvNew(j)("packDtl_id") = CInt(dvNew(j)("packDtl_id")) + (CInt(sMaxDB) - CInt(sMaxTbl)) + 1
+                            dvNew(j)("packDtl_id") = CInt(dvNew(j)("packDtl_id")) + (CInt(sMaxDB) - CInt(sMinTbl)) + 1
                         Next
                         dvNew = Nothing
                     End If

@@ -1466,7 +1466,6 @@ Public Class clsDMPayment
     End Sub
 
     Private Sub validatePayMethodID()
-        Dim dr() As DataRow = Nothing
         Dim dbID As New DLL_Connection.clsDB
         Dim sMaxID As String = ""
         Dim sNewID As String = ""

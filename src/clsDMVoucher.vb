@@ -152,7 +152,7 @@ Public Class clsDMVoucher
                 Case "EDIT"
                     editVoucher(piRowIndex, psItem_tc, psItem_sc, pdv, psValue, psItem_en)
                 Case "DEL"
-                    delPayItem("voucherItem", piRowIndex, dbVoucher.DataView)
+                    delVoucher("voucherItem", piRowIndex, dbVoucher.DataView)
             End Select
             Return True
         Catch ex As Exception
@@ -224,7 +224,7 @@ Public Class clsDMVoucher
     ''' <summary>
     ''' piRowIndex is an index into the sorted view, not into the table's rows.
     ''' </summary>
-    Private Sub delPayItem(ByVal psTableAbbr As String, ByVal piRowIndex As Integer, ByVal pdv As DataView)
+    Private Sub delVoucher(ByVal psTableAbbr As String, ByVal piRowIndex As Integer, ByVal pdv As DataView)
 
         Try
             pdv.Delete(piRowIndex)
@@ -245,11 +245,11 @@ Public Class clsDMVoucher
     ''' psTableAbbr must be the column prefix, so "voucherItem" gives voucherItem_id.
     ''' </summary>
     Private Function sMaxVoucherItemID(ByVal pdt As DataTable, ByVal psTableAbbr As String) As String
-        Dim dvVocher As DataView
+        Dim dvVoucher As DataView
         Try
-            dvVocher = pdt.DefaultView
-            If dvVocher.Count > 0 Then
-                dvVocher.Sort = psTableAbbr & "_id DESC"
+            dvVoucher = pdt.DefaultView
+            If dvVoucher.Count > 0 Then
+                dvVoucher.Sort = psTableAbbr & "_id DESC"
                 ' The ids are sorted descending and the top one plus one is the next id. For
                 ' example, ids 3, 7 and 5 give "8". An empty table gives "0". An exception gives
                 ' "", which addVoucher treats as a failure.
@@ -329,7 +329,6 @@ Public Class clsDMVoucher
     End Function
 
     Private Sub validateVoucherID()
-        Dim dr() As DataRow = Nothing
         Dim dbFree As New clsDB
         Dim sNewID As String = ""
         Dim sOldID As String = ""
