@@ -806,13 +806,13 @@ Public Class clsDMAcupoint
                                 ' stored maximum ZZ010 and new local rows ZZ008 and ZZ009 give an
                                 ' offset of 10 - 8 + 1 = 3, so the rows become ZZ011 and ZZ012.
                                 ' Acupoint IDs keep their suffix: ZZ009-2 becomes ZZ012-2.
-                                sNewAddLast = "ZZ" & (CInt(iCalculateAcupGrpID(sNewAddLast)) + (iCalculateAcupGrpID(sGrpLastID) - iCalculateAcupGrpID(sNewFirst)) + 1).ToString.PadLeft(3, "0")
+                                sNewAddLast = "ZZ" & (iCalculateAcupGrpID(sNewAddLast) + (iCalculateAcupGrpID(sGrpLastID) - iCalculateAcupGrpID(sNewFirst)) + 1).ToString.PadLeft(3, "0")
                                 arrAcupMainRows(j)("acupGrp_id") = sNewAddLast
                                 arrAcupMainRows(j)("acupMain_id") = sNewAddLast & arrAcupMainRows(j)("acupMain_id").ToString.Substring(arrAcupMainRows(j)("acupMain_id").ToString.LastIndexOf("-"))
                             Next
 
                             sNewAddLast = .Item(i)("acupGrp_id")
-                            sNewAddLast = "ZZ" & (CInt(iCalculateAcupGrpID(sNewAddLast)) + (iCalculateAcupGrpID(sGrpLastID) - iCalculateAcupGrpID(sNewFirst)) + 1).ToString.PadLeft(3, "0")
+                            sNewAddLast = "ZZ" & (iCalculateAcupGrpID(sNewAddLast) + (iCalculateAcupGrpID(sGrpLastID) - iCalculateAcupGrpID(sNewFirst)) + 1).ToString.PadLeft(3, "0")
                             .Item(i)("acupGrp_id") = sNewAddLast
                         Next
                     End With
